@@ -56,7 +56,7 @@ Public Class GetSheets
             oXL.Quit()
             ' The COM object is released and finalizers are run so the hidden Excel process can
             ' exit.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oXL)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oXL) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oXL)
             oXL = Nothing
             GC.Collect()
             GC.WaitForPendingFinalizers()
