@@ -234,7 +234,7 @@ Public Class GetSheets
                 If fromVal > 1 Or toVal < intCount Then
                     ' A "from:to" address selects whole sheet rows, which are then cut down to the
                     ' chosen column.
-                    oRange = oXL.Range(CStr(fromVal) & ":" & CStr(toVal))
+                    oRange = oActiveSheet.Range(CStr(fromVal) & ":" & CStr(toVal))
                     oRange = oXL.Intersect(oActiveSheet.Columns(columnNumber), oRange)
                     intCount = oRange.Rows.Count
                 End If
