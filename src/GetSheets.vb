@@ -70,7 +70,7 @@ Public Class GetSheets
         'set the active worksheet
         oActiveSheet = oXL.Worksheets(sheetname)
 
-        For col As Integer = 1 To oActiveSheet.UsedRange.Columns.Count
+        For col As Integer = 1 To oActiveSheet.UsedRange.Column + oActiveSheet.UsedRange.Columns.Count - 1
             If oXL.WorksheetFunction.CountA(oActiveSheet.Columns(col)) > 0 Then
                 ' Only columns with at least one filled cell are listed, labelled with the number
                 ' and the row 1 value.
@@ -104,9 +104,10 @@ Public Class GetSheets
             Next
             oRange = Nothing
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
 
-        ' Any error ends the loop and returns the values read so far.
+        ' Any error is shown, ends the loop and returns the values read so far.
         Return columdata
 
     End Function
@@ -162,7 +163,7 @@ Public Class GetSheets
 
             For Each data In oRange
 
-                Dim nmbs As String = data.Value.ToString
+                Dim nmbs As String = Convert.ToString(data.Value)
                 ' Strips apostrophes, hyphens, dots and spaces, so "'072-123 4567" becomes
                 ' "0721234567".
                 nmbs = Regex.Replace(nmbs, "[\'\-\.\ ]+", "")
@@ -204,7 +205,7 @@ Public Class GetSheets
             lblCounter.Text = lvw.Items.Count
             oRange = Nothing
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
 
@@ -257,7 +258,7 @@ Public Class GetSheets
                 Dim j As Object = 0
                 For Each data In oRange
 
-                    Dim nmbs As String = data.Value.ToString
+                    Dim nmbs As String = Convert.ToString(data.Value)
 
                     nmbs = Regex.Replace(nmbs, "[\'\-\.\ ]+", "")
 
@@ -265,8 +266,8 @@ Public Class GetSheets
                         msg = message
                         For x = 0 To keys.Count - 1
                             ' Each "<FIELD n>" is replaced with the value at this row and column n
-                            ' of the used range.
-                            msg = msg.Replace(keysstr(x), UsedRange(data.Row, keys(x)).value)
+                            ' of the sheet.
+                            msg = msg.Replace(keysstr(x), oActiveSheet.Columns(keys(x)).Cells(data.Row).Value)
                         Next
 
                         ' The list, the duplicate check and totalNumber get the raw cell text, not
@@ -308,7 +309,7 @@ Public Class GetSheets
                 oRange = Nothing
             End With
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
 

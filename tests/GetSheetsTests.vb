@@ -1,6 +1,6 @@
 ' The jobs of GetSheets, through the Excel stand-in, on data/book.xlsx: a sheet Contacts with
 ' Name, an empty column, Mobile and City; an empty sheet; a sheet Big with 250 rows of Mobile
-' and Name under a header.
+' and Name under a header; a sheet Gaps with Mobile and Name in columns B and C, one Mobile blank.
 Public Class GetSheetsTests
     Private Shared ReadOnly Book As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "book.xlsx")
 
@@ -47,7 +47,7 @@ Public Class GetSheetsTests
     <Fact>
     Public Sub AddFilesToListListsEverySheetMarkingEmptyOnes()
         Dim sheets As New GetSheets()
-        Assert.Equal({"Contacts", "Empty (Empty)", "Big"}, sheets.AddFilesToList(Book))
+        Assert.Equal({"Contacts", "Empty (Empty)", "Big", "Gaps"}, sheets.AddFilesToList(Book))
         sheets.Close()
     End Sub
 
@@ -56,6 +56,7 @@ Public Class GetSheetsTests
         Dim sheets As New GetSheets()
         sheets.AddFilesToList(Book)
         Assert.Equal({"Column 1 - Name", "Column 3 - Mobile", "Column 4 - City"}, sheets.getcolum("Contacts"))
+        Assert.Equal({"Column 2 - Mobile", "Column 3 - Name"}, sheets.getcolum("Gaps"))
         sheets.Close()
     End Sub
 
@@ -84,6 +85,17 @@ Public Class GetSheetsTests
     End Sub
 
     <Fact>
+    Public Sub ColumnTheSheetLacksShowsTheError()
+        Dim sheets = Open("Gaps")
+        Dim texts = MessageBoxes(Sub()
+                                     Assert.Empty(Numbers(sheets, "Column 4 - City", True))
+                                     Assert.Empty(CustomMessages(sheets, "Column 4 - City", "Hi", 1, 4))
+                                 End Sub)
+        Assert.Equal(2, texts.Count)
+        sheets.Close()
+    End Sub
+
+    <Fact>
     Public Sub CloseEndsTheWorkbook()
         Dim sheets = Open("Contacts")
         sheets.Close()
@@ -99,6 +111,8 @@ Public Class GetSheetsTests
         unique.Clear()
         Numbers(sheets, "Column 3 - Mobile", False)
         Assert.Empty(unique)
+        sheets.getcolum("Gaps")
+        Assert.Equal({"0721111111", "0722222222"}, Numbers(sheets, "Column 2 - Mobile", False))
         sheets.Close()
     End Sub
 
@@ -109,6 +123,8 @@ Public Class GetSheetsTests
         Assert.Equal(expected, CustomMessages(sheets, "Column 3 - Mobile", "Hi <FIELD 1> in <FIELD 4>", 1, 7))
         Assert.Equal(expected.Select(Function(item) item.Split(":"c)(0)), total)
         Assert.Equal(expected.Take(3), pairs.Select(Function(pair) pair.Number & ": " & pair.Message))
+        sheets.getcolum("Gaps")
+        Assert.Equal({"072-111 1111: Hi", "072-222 2222: Hi"}, CustomMessages(sheets, "Column 2 - Mobile", "Hi", 1, 4))
         sheets.Close()
     End Sub
 

@@ -186,6 +186,12 @@ Public Class Range
         End Get
     End Property
 
+    Public ReadOnly Property Column As Integer
+        Get
+            Return Left
+        End Get
+    End Property
+
     ' The filled cells, row by row, without walking the empty rest of whole rows or columns.
     Friend Iterator Function Filled() As IEnumerable(Of Range)
         For r = Top To Math.Min(Bottom, Sheet.Rows.Count)
