@@ -169,7 +169,7 @@ Public Class GetSheets
                 nmbs = Regex.Replace(nmbs, "[\'\-\.\ ]+", "")
                 ' Only values longer than 4 characters that are numeric after stripping are
                 ' loaded.
-                If Len(nmbs) > 4 And IsNumeric(nmbs) Then
+                If Len(nmbs) > noLength And IsNumeric(nmbs) Then
 
                     If ch = True Then
                         ' With ch set, unique gets each stripped number once, while the list view
@@ -262,7 +262,7 @@ Public Class GetSheets
 
                     nmbs = Regex.Replace(nmbs, "[\'\-\.\ ]+", "")
 
-                    If Len(nmbs) > 4 And IsNumeric(nmbs) Then
+                    If Len(nmbs) > noLength And IsNumeric(nmbs) Then
                         msg = message
                         For x = 0 To keys.Count - 1
                             ' Each "<FIELD n>" is replaced with the value at this row and column n
