@@ -3,7 +3,7 @@ Imports System.Text.RegularExpressions
 Public Class GetSheets
 
     Public Const noLength As Integer = 4
-    Private firstSheet As New List(Of String)
+    Private sheetNames As New List(Of String)
     Private columname As New List(Of String)
     Private columdata As New List(Of String)
     Dim oXL As Object = Nothing
@@ -26,19 +26,19 @@ Public Class GetSheets
         'Open the workbook for automation
         oWB = oXL.Workbooks.Open(oFileName)
         'List the worksheets, marking those without data
-        For Each dt As Object In oWB.Worksheets
-            oUsedRange = dt.UsedRange
+        For Each sheet As Object In oWB.Worksheets
+            oUsedRange = sheet.UsedRange
             ' CountA counts non-empty cells, so a sheet with none is listed with an " (Empty)"
             ' suffix.
             If oXL.WorksheetFunction.CountA(oUsedRange) > 0 Then
-                firstSheet.Add(dt.Name)
+                sheetNames.Add(sheet.Name)
             Else
-                firstSheet.Add(dt.Name & " (Empty)")
+                sheetNames.Add(sheet.Name & " (Empty)")
             End If
         Next
-        ' firstSheet is a field and is not cleared here, so a second call appends to the earlier
+        ' sheetNames is a field and is not cleared here, so a second call appends to the earlier
         ' names.
-        Return firstSheet
+        Return sheetNames
 
     End Function
 
@@ -147,53 +147,53 @@ Public Class GetSheets
 
             End With
             Dim intCount = oRange.Rows.Count
-            Dim confirm = 0
+            Dim itemsInBatch = 0
             Dim Total As Integer = intCount
-            Dim segmented As Integer = Total
+            Dim batchSize As Integer = Total
             If Total > 100 Then
                 ' Items are added in batches so the list view refreshes about 100 times. For 250
                 ' rows the batch size is 2, and after 99 batches (198 rows) it becomes 250 - 198 =
                 ' 52 for the rest.
-                segmented = Math.Floor(Total / 100)
+                batchSize = Math.Floor(Total / 100)
             End If
-            Dim xx As New List(Of ListViewItem)
+            Dim batch As New List(Of ListViewItem)
             Dim rows As Integer = 0
-            Dim i As Integer = 0
+            Dim batches As Integer = 0
 
 
             For Each data In oRange
 
-                Dim nmbs As String = Convert.ToString(data.Value)
+                Dim number As String = Convert.ToString(data.Value)
                 ' Strips apostrophes, hyphens, dots and spaces, so "'072-123 4567" becomes
                 ' "0721234567".
-                nmbs = Regex.Replace(nmbs, "[\'\-\.\ ]+", "")
+                number = Regex.Replace(number, "[\'\-\.\ ]+", "")
                 ' Only values longer than 4 characters that are numeric after stripping are
                 ' loaded.
-                If Len(nmbs) > noLength And IsNumeric(nmbs) Then
+                If Len(number) > noLength And IsNumeric(number) Then
 
                     If ch = True Then
                         ' With ch set, unique gets each stripped number once, while the list view
                         ' still shows every occurrence.
-                        If Not unique.Contains(nmbs) Then
-                            unique.Add(nmbs)
+                        If Not unique.Contains(number) Then
+                            unique.Add(number)
                         End If
                     End If
 
-                    xx.Add(New ListViewItem(nmbs))
-                    xx(confirm).SubItems.Add("")
-                    confirm = confirm + 1
+                    batch.Add(New ListViewItem(number))
+                    batch(itemsInBatch).SubItems.Add("")
+                    itemsInBatch = itemsInBatch + 1
 
 
-                    If confirm = segmented Then
-                        lvw.Items.AddRange(xx.ToArray)
-                        confirm = 0
+                    If itemsInBatch = batchSize Then
+                        lvw.Items.AddRange(batch.ToArray)
+                        itemsInBatch = 0
                         lblCounter.Text = lvw.Items.Count
-                        i = i + 1
-                        xx.Clear()
-                        If i = 99 Then
+                        batches = batches + 1
+                        batch.Clear()
+                        If batches = 99 Then
                             ' The final batch takes all rows left over from the 99 equal batches.
-                            segmented = intCount - (segmented * 99)
-                            xx = New List(Of ListViewItem)
+                            batchSize = intCount - (batchSize * 99)
+                            batch = New List(Of ListViewItem)
                         End If
                         ' Lets the form repaint and respond between batches.
                         Application.DoEvents()
@@ -201,7 +201,7 @@ Public Class GetSheets
 
                 End If
             Next
-            lvw.Items.AddRange(xx.ToArray)
+            lvw.Items.AddRange(batch.ToArray)
             lblCounter.Text = lvw.Items.Count
             oRange = Nothing
         Catch ex As Exception
@@ -240,29 +240,29 @@ Public Class GetSheets
                     intCount = oRange.Rows.Count
                 End If
 
-                Dim confirm = 0
+                Dim rowsInBatch = 0
                 Dim Total As Integer = intCount
-                Dim segmented As Integer = Total
+                Dim batchSize As Integer = Total
                 If Total > 100 Then
-                    segmented = Math.Floor(Total / 100)
+                    batchSize = Math.Floor(Total / 100)
                 End If
-                Dim xx As New List(Of ListViewItem)
+                Dim batch As New List(Of ListViewItem)
                 Dim rows As Integer = 0
-                Dim i As Integer = 0
+                Dim batches As Integer = 0
                 Dim msg As String = ""
                 Dim keysstr As New List(Of String)
                 For Each key As Integer In keys
                     keysstr.Add("<FIELD " & key & ">")
                 Next
                 Dim TtlNumbers As New List(Of String)
-                Dim j As Object = 0
+                Dim itemsInBatch As Object = 0
                 For Each data In oRange
 
-                    Dim nmbs As String = Convert.ToString(data.Value)
+                    Dim number As String = Convert.ToString(data.Value)
 
-                    nmbs = Regex.Replace(nmbs, "[\'\-\.\ ]+", "")
+                    number = Regex.Replace(number, "[\'\-\.\ ]+", "")
 
-                    If Len(nmbs) > noLength And IsNumeric(nmbs) Then
+                    If Len(number) > noLength And IsNumeric(number) Then
                         msg = message
                         For x = 0 To keys.Count - 1
                             ' Each "<FIELD n>" is replaced with the value at this row and column n
@@ -272,34 +272,34 @@ Public Class GetSheets
 
                         ' The list, the duplicate check and totalNumber get the raw cell text, not
                         ' the stripped number that passed the check.
-                        nmbs = data.Value.ToString
-                        xx.Add(New ListViewItem(nmbs))
-                        xx(j).SubItems.Add(msg)
-                        j = j + 1
+                        number = data.Value.ToString
+                        batch.Add(New ListViewItem(number))
+                        batch(itemsInBatch).SubItems.Add(msg)
+                        itemsInBatch = itemsInBatch + 1
                         If ch = True Then
-                            If Not TtlNumbers.Contains(nmbs) Then
-                                TtlNumbers.Add(nmbs)
-                                unique.Add(New iList(nmbs, msg))
+                            If Not TtlNumbers.Contains(number) Then
+                                TtlNumbers.Add(number)
+                                unique.Add(New iList(number, msg))
                             End If
                         End If
 
-                        totalNumber.Add(nmbs)
+                        totalNumber.Add(number)
                         msg = Nothing
 
                     End If
                     ' Unlike the number-only loader, every row counts toward the batch, valid
                     ' number or not.
-                    confirm = confirm + 1
-                    If confirm = segmented Then
-                        lvw.Items.AddRange(xx.ToArray)
-                        xx.Clear()
-                        j = 0
+                    rowsInBatch = rowsInBatch + 1
+                    If rowsInBatch = batchSize Then
+                        lvw.Items.AddRange(batch.ToArray)
+                        batch.Clear()
+                        itemsInBatch = 0
                         lblCounter.Text = lvw.Items.Count
-                        confirm = 0
-                        i = i + 1
-                        If i = 99 Then
-                            segmented = intCount - (segmented * 99)
-                            xx = New List(Of ListViewItem)
+                        rowsInBatch = 0
+                        batches = batches + 1
+                        If batches = 99 Then
+                            batchSize = intCount - (batchSize * 99)
+                            batch = New List(Of ListViewItem)
                         End If
                     End If
                     Application.DoEvents()
