@@ -113,8 +113,6 @@ Public Class GetSheets
     End Function
 
     Public Function getRange(ByVal columns As String) As Object
-        Dim rows As Int64 = 0
-        Dim confirm As Integer = 0
         Try
             With columns
                 Dim columnNumber As Integer = CInt(Val(Mid(columns, 8)))
@@ -157,7 +155,6 @@ Public Class GetSheets
                 batchSize = Math.Floor(Total / 100)
             End If
             Dim batch As New List(Of ListViewItem)
-            Dim rows As Integer = 0
             Dim batches As Integer = 0
 
 
@@ -247,7 +244,6 @@ Public Class GetSheets
                     batchSize = Math.Floor(Total / 100)
                 End If
                 Dim batch As New List(Of ListViewItem)
-                Dim rows As Integer = 0
                 Dim batches As Integer = 0
                 Dim msg As String = ""
                 Dim keysstr As New List(Of String)
